@@ -194,12 +194,12 @@ Public Class DrawingFile
             If objectName IsNot Nothing Then
                 _ObjectType = objectName
             Else
-                _ObjectType = vbNullString
+                _ObjectType = String.Empty
             End If
             If objectnamewildcard IsNot Nothing Then
                 _ObjectName = objectnamewildcard
             Else
-                _ObjectName = vbNullString
+                _ObjectName = String.Empty
             End If
         End If
 
@@ -310,6 +310,13 @@ Public Class DrawingFile
                                             End If
                                         Next
                                     Case aw.Linetype_Names
+                                        For Each lObjId In mAcDwg.Linetypes(OpenMode.ForRead)
+                                            Dim mDBObj As LinetypeTableRecord = mTrans.GetObject(lObjId, OpenMode.ForRead)
+                                            If mDBObj.Name.Contains("|") = False Then
+                                                DwgObj = New DrawingObject(mDBObj.Name, Me)
+                                                AllObjectsFound.Add(DwgObj)
+                                            End If
+                                        Next
                                 End Select
                                 ' Raised while the transaction is still open, so handlers can read
                                 ' the database.
@@ -426,5 +433,127 @@ Public Class DrawingObject
         _Name = Name
         _Parent = Parent
         _Tab = TabOrder
+    End Sub
+End Class
+Public Class DrawingFolder
+    Private _Parent As DrawingFolder
+    Private _SubFolders As New List(Of DrawingFolder)
+    Private _DrawingFiles As New List(Of DrawingFile)
+
+    Public ReadOnly Property Parent As DrawingFolder
+        Get
+            Return _Parent
+        End Get
+    End Property
+    Public ReadOnly Property SubFolders As System.Collections.ObjectModel.ReadOnlyCollection(Of DrawingFolder)
+        Get
+            Return _SubFolders.AsReadOnly
+        End Get
+    End Property
+    Public ReadOnly Property DrawingFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of DrawingFile)
+        Get
+            Return _DrawingFiles.AsReadOnly
+        End Get
+    End Property
+
+    Public ReadOnly Property Name As String
+        Get
+            Return System.IO.Path.GetFileName(If(_Path, String.Empty).TrimEnd("/"c, "\"c))
+        End Get
+    End Property
+
+    Private _Path As String
+    Public ReadOnly Property Path As String
+        Get
+            Return _Path
+        End Get
+    End Property
+    Private _ObjectType As String
+    Public ReadOnly Property ObjectTypeName As String
+        Get
+            If Parent Is Nothing Then
+                Return _ObjectType.ToUpper
+            Else
+                Return _Parent.ObjectTypeName
+            End If
+        End Get
+    End Property
+    Private _ObjectName As String
+    Public Property ObjectNameWildCard As String
+        Get
+            If Parent Is Nothing Then
+                Return _ObjectName.ToUpper
+            Else
+                Return _Parent.ObjectNameWildCard
+            End If
+        End Get
+        Friend Set(value As String)
+            ' Every drawing below re-filters against the new wildcard.
+            If _Parent Is Nothing Then _ObjectName = value
+            For Each DwgFile As DrawingFile In _DrawingFiles
+                DwgFile.ObjectNameWildCard = value
+            Next
+            For Each DwgFolder As DrawingFolder In _SubFolders
+                DwgFolder.ObjectNameWildCard = value
+            Next
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Holds a DrawingFile for each drawing and, unless NoSubFolder, a DrawingFolder for each
+    ''' sub-folder; NoEmptyFolder leaves out sub-folders with no drawing in or below them. A path that
+    ''' is empty or does not exist holds nothing.
+    ''' </summary>
+    Public Sub New(ByVal folderPath As String, parent As DrawingFolder, objectName As String, objectnamewildcard As String, Optional NoSubFolder As Boolean = False, Optional NoEmptyFolder As Boolean = False, Optional OpenDrawingLater As Boolean = False)
+        _Path = folderPath
+        _Parent = parent
+        If parent Is Nothing Then
+            _ObjectType = If(objectName, String.Empty)
+            _ObjectName = If(objectnamewildcard, String.Empty)
+        End If
+        If folderPath = vbNullString OrElse System.IO.Directory.Exists(folderPath) = False Then Return
+
+        Dim dwgPaths As String() = System.IO.Directory.GetFiles(folderPath, "*.dwg")
+        Array.Sort(dwgPaths)
+        For Each dwgPath As String In dwgPaths
+            _DrawingFiles.Add(New DrawingFile(dwgPath, Me, objectName, objectnamewildcard, OpenDrawingLater))
+        Next
+        If NoSubFolder = False Then
+            Dim subPaths As String() = System.IO.Directory.GetDirectories(folderPath)
+            Array.Sort(subPaths)
+            For Each subPath As String In subPaths
+                Dim DwgFolder As New DrawingFolder(subPath, Me, objectName, objectnamewildcard, NoSubFolder, NoEmptyFolder, OpenDrawingLater)
+                ' Its own empty sub-folders are already left out, so any that remain hold drawings.
+                If NoEmptyFolder = False OrElse DwgFolder.DrawingFiles.Count > 0 OrElse DwgFolder.SubFolders.Count > 0 Then
+                    _SubFolders.Add(DwgFolder)
+                End If
+            Next
+        End If
+    End Sub
+
+    Public Event OpenDrawingsDone(cancelled As Boolean, dwgs As List(Of DrawingFile))
+    ''' <summary>
+    ''' Opens DwgFile or, when it is Nothing, every drawing of this folder and, with
+    ''' IncludeSubFolders, below it; then raises OpenDrawingsDone with them.
+    ''' </summary>
+    Public Sub OpenAndFindObjects(IncludeSubFolders As Boolean, DwgFile As DrawingFile)
+        Dim DwgFiles As New List(Of DrawingFile)
+        If DwgFile IsNot Nothing Then
+            DwgFiles.Add(DwgFile)
+        Else
+            AddDrawingFiles(DwgFiles, IncludeSubFolders)
+        End If
+        For Each mDwg As DrawingFile In DwgFiles
+            mDwg.OpenAndFindObjects_CallFromFolder()
+        Next
+        RaiseEvent OpenDrawingsDone(False, DwgFiles)
+    End Sub
+    Private Sub AddDrawingFiles(DwgFiles As List(Of DrawingFile), IncludeSubFolders As Boolean)
+        DwgFiles.AddRange(_DrawingFiles)
+        If IncludeSubFolders Then
+            For Each DwgFolder As DrawingFolder In _SubFolders
+                DwgFolder.AddDrawingFiles(DwgFiles, True)
+            Next
+        End If
     End Sub
 End Class
