@@ -201,6 +201,7 @@ Public Class Commons
 
             Next
             If setnewpath <> au.aw.c() AndAlso sheetsetpath <> au.aw.c() Then appRec.Data = rb
+            tr.Commit()
             ' The old path is returned even when it has just been replaced.
             Return sheetsetpath
         End Using

@@ -154,6 +154,8 @@ Namespace Teigha.DatabaseServices
 
     Public Class DBObject
         Public Property Handle As Handle
+        ' The transaction that opened the object last; it takes back the object's changes.
+        Friend OpenedBy As Transaction
 
         Public Sub UpgradeOpen()
         End Sub
@@ -194,7 +196,17 @@ Namespace Teigha.DatabaseServices
 
     Public Class Xrecord
         Inherits DBObject
+        Private _Data As ResultBuffer
         Public Property Data As ResultBuffer
+            Get
+                Return _Data
+            End Get
+            Set(value As ResultBuffer)
+                Dim old = _Data
+                If OpenedBy IsNot Nothing Then OpenedBy.Undo.Add(Sub() _Data = old)
+                _Data = value
+            End Set
+        End Property
     End Class
 
     Public Class Layout
@@ -246,18 +258,26 @@ Namespace Teigha.DatabaseServices
         Inherits SymbolTableRecord
     End Class
 
-    ' Objects change at once, so Commit and Dispose have nothing left to do.
+    ' Objects change at once; Dispose takes the changes back unless Commit came first, as the
+    ' host aborts a transaction that is not committed.
     Public Class Transaction
         Implements IDisposable
+        Friend ReadOnly Undo As New List(Of Action)
 
         Public Function GetObject(ByVal id As ObjectId, ByVal mode As OpenMode) As DBObject
+            id.Obj.OpenedBy = Me
             Return id.Obj
         End Function
 
         Public Sub Commit()
+            Undo.Clear()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            For i = Undo.Count - 1 To 0 Step -1
+                Undo(i)()
+            Next
+            Undo.Clear()
         End Sub
     End Class
 
