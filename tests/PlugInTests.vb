@@ -130,6 +130,7 @@ Public Class PlugInTests
     <InlineData("Block_Names", "Site")>
     <InlineData("Layer_Names", "0,Walls")>
     <InlineData("Linetype_Names", "Continuous")>
+    <InlineData(Nothing, "")>
     Public Sub DrawingFile_ListsEachTypeByItsRules(ByVal type As String, ByVal expected As String)
         Assert.Equal(expected, Names(New DrawingFile(IO.Path.Combine(Dwgs("a.dwg", Drawing), "a.dwg"), Nothing, type, "*")))
     End Sub
