@@ -94,12 +94,14 @@ Public Class Commons
         Dim f As New frmSelectObjectDockable With {.Opts = selectOpts}
 
         If Application.ShowModalDialog(f) = DialogResult.OK Then
-            ' The selection is read before Close, and the form is closed only on OK.
+            ' The selection is read before Close; the form is disposed either way.
             Dim res = f.SelectedObjects
             f.Close()
+            f.Dispose()
             Return res
         End If
 
+        f.Dispose()
         Return Nothing
     End Function
 
@@ -240,22 +242,25 @@ Public Class Commons
                 If sheetcol.Contains(sheet) Then Continue For
                 Dim dwg As Bricscad.ApplicationServices.Document = Nothing
                 Dim db As Database = Commons1.OpenDwgAsHiddenDatabase(sheet.FilePath, dwg)
-                Using tr As Transaction = db.TransactionManager.StartTransaction
-                    Dim dwg_loc As New AcadDrawing(db, tr)
-                    For Each newbs As AutoCAD_SheetSet.SubSet In sheetset.Root.SubSets
-                        For Each iteration2 In sbs.Sheets
-                            Dim newsheet As AutoCAD_SheetSet.Sheet = iteration2
+                Try
+                    Using tr As Transaction = db.TransactionManager.StartTransaction
+                        Dim dwg_loc As New AcadDrawing(db, tr)
+                        For Each newbs As AutoCAD_SheetSet.SubSet In sheetset.Root.SubSets
+                            For Each iteration2 In sbs.Sheets
+                                Dim newsheet As AutoCAD_SheetSet.Sheet = iteration2
 
-                            If sheet.FilePath = newsheet.FilePath Then
-                                sheetcol.Add(sheet)
-                                FindLayout(newsheet, dwg_loc)
-                            End If
+                                If sheet.FilePath = newsheet.FilePath Then
+                                    sheetcol.Add(sheet)
+                                    FindLayout(newsheet, dwg_loc)
+                                End If
+                            Next
                         Next
-                    Next
-                End Using
-                ' db is disposed here only when no Document came back. When a Document does come
-                ' back, the database is left to it.
-                If dwg Is Nothing Then db.Dispose()
+                    End Using
+                Finally
+                    ' db is disposed here only when no Document came back. When a Document does come
+                    ' back, the database is left to it.
+                    If dwg Is Nothing Then db.Dispose()
+                End Try
             Next
         Next
 

@@ -253,9 +253,10 @@ Public Class DrawingFile
 
                 Select Case ObjectTypeName
                     Case aw.Layout_Objects, aw.Layout_Names, aw.Block_Objects, aw.Block_Names, aw.Layer_Names, aw.Linetype_Names
+                        Dim mDoc As Bricscad.ApplicationServices.Document = Nothing
+                        Dim mDb As Database = Nothing
                         Try
-                            Dim mDoc As Bricscad.ApplicationServices.Document = Nothing
-                            Dim mDb As Database = OpenDwgAsHiddenDatabase(_Path, mDoc)
+                            mDb = OpenDwgAsHiddenDatabase(_Path, mDoc)
                             Dim mTrans As Transaction = NewTrans(mDb)
                             Dim mAcDwg As New AcadDrawing(mDb, mTrans)
 
@@ -324,11 +325,12 @@ Public Class DrawingFile
                                 UpdateFoundObjects()
                                 SortAllObjectsFound()
                             End Using
-                            ' Disposed here only when no document came back with the database.
-                            If mDoc Is Nothing Then mDb.Dispose()
 
                         Catch ex As System.Exception
                             _ErrorMessage = ex.Message
+                        Finally
+                            ' Disposed here only when no document came back with the database.
+                            If mDoc Is Nothing AndAlso mDb IsNot Nothing Then mDb.Dispose()
                         End Try
 
                         '- create new file object as unique and save into shared list
