@@ -73,19 +73,18 @@ Public Class Commons
                 Case 3 'object name wildcard 
                     selectopts.ObjectNameWildCard = item.Value.ToString
                 Case 4 'select multiple drawings
-                    ' 5019 is the LISP nil type code, so any argument other than nil, such as T or
-                    ' a number, turns this flag on.
-                    selectopts.MultiSelect = item.TypeCode <> 5019
+                    ' Any argument other than nil, such as T or a number, turns this flag on.
+                    selectopts.MultiSelect = item.TypeCode <> LispDataType.Nil
                 Case 5 ' do not include subfolders in search
-                    selectopts.NoSubFolder = item.TypeCode <> 5019
+                    selectopts.NoSubFolder = item.TypeCode <> LispDataType.Nil
                 Case 6 'do not include folders without drawing files
-                    selectopts.NoEmptyFolder = item.TypeCode <> 5019
+                    selectopts.NoEmptyFolder = item.TypeCode <> LispDataType.Nil
                 Case 7 ' do not open drawings in background
-                    selectopts.OpenDrawingLater = item.TypeCode <> 5019
+                    selectopts.OpenDrawingLater = item.TypeCode <> LispDataType.Nil
                 Case 8 ' Only select from files in specified folder
-                    selectopts.NoBrowseOtherFolder = item.TypeCode <> 5019
+                    selectopts.NoBrowseOtherFolder = item.TypeCode <> LispDataType.Nil
                 Case 9 ' Don't allow wildcard edit
-                    selectopts.NoEditWildcard = item.TypeCode <> 5019
+                    selectopts.NoEditWildcard = item.TypeCode <> LispDataType.Nil
             End Select
         Next
     End Sub
@@ -186,9 +185,9 @@ Public Class Commons
             Dim rb = New ResultBuffer
             Dim sheetsetpath As String = Nothing
             For Each value In appRec.Data
-                ' Type code 1 is DXF text. Every text entry is swapped for the new path, and all
-                ' other entries are copied in their original order.
-                If value.TypeCode = 1 Then
+                ' Every text entry is swapped for the new path, and all other entries are copied
+                ' in their original order.
+                If value.TypeCode = DxfCode.Text Then
                     sheetsetpath = value.Value.ToString
                     ' When setnewpath equals au.aw.c(), the loop stops at the first text entry and
                     ' the record is left untouched.
