@@ -11,15 +11,15 @@ Imports BrimeBex
 Public Class Commons
 
     Friend Shared bt As Boolean
-    Private Shared bu As String
+    Private Shared _MessageBoxTitle As String
     Private Sub New()
     End Sub
     Public Shared Sub Activate(ByVal pass As String, Optional ByVal MessageBoxTitle As String = "Example Software")
         bt = (pass = au.aw.z())
-        bu = MessageBoxTitle
+        _MessageBoxTitle = MessageBoxTitle
     End Sub
     Public Shared Sub MessageBoxShow(ByVal msg As String)
-        MessageBox.Show(msg, bu)
+        MessageBox.Show(msg, _MessageBoxTitle)
     End Sub
 
     <LispFunction("l+SelectDrawingObjects")>
@@ -210,11 +210,9 @@ Public Class Commons
 
     Public Shared Sub FindLayout(ByVal sheet As AutoCAD_SheetSet.Sheet, ByVal mdwg As AcadDrawing)
         Dim tr = mdwg.Transaction
-        Dim layoutid As ObjectId
         Dim lyt As Layout = Nothing
-        For Each iteration As DictionaryEntry In mdwg.Layouts(OpenMode.ForRead)
-            layoutid = iteration.Value
-            lyt = tr.GetObject(layoutid, OpenMode.ForRead)
+        For Each entry As DictionaryEntry In mdwg.Layouts(OpenMode.ForRead)
+            lyt = tr.GetObject(entry.Value, OpenMode.ForRead)
 
             ' Handles are compared as strings. lyt is reset after each miss, so it is non-null
             ' after the loop only on a match.
@@ -245,9 +243,7 @@ Public Class Commons
                     Using tr As Transaction = db.TransactionManager.StartTransaction
                         Dim dwg_loc As New AcadDrawing(db, tr)
                         For Each newbs As AutoCAD_SheetSet.SubSet In sheetset.Root.SubSets
-                            For Each iteration2 In sbs.Sheets
-                                Dim newsheet As AutoCAD_SheetSet.Sheet = iteration2
-
+                            For Each newsheet As AutoCAD_SheetSet.Sheet In sbs.Sheets
                                 If sheet.FilePath = newsheet.FilePath Then
                                     sheetcol.Add(sheet)
                                     FindLayout(newsheet, dwg_loc)

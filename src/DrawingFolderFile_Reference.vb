@@ -175,8 +175,8 @@ Public Class DrawingFile
             For Each DwgObj As DrawingObject In AllObjectsFound
                 If DwgObj.Name.ToUpper Like myObjectNameWildCard = False Then myRemoveObjects.Add(DwgObj)
             Next
-            For Each dwgpath As DrawingObject In myRemoveObjects
-                AllObjectsFound.Remove(dwgpath)
+            For Each DwgObj As DrawingObject In myRemoveObjects
+                AllObjectsFound.Remove(DwgObj)
             Next
             ObjectsHidden = myRemoveObjects
         End If
@@ -353,23 +353,23 @@ Public Class DrawingFile
     ''' Both visible and hidden entries of the source become candidates, then this file's own
     ''' wildcard decides which stay visible.
     ''' </summary>
-    Friend Sub UpdateWith(c As DrawingFile)
+    Friend Sub UpdateWith(source As DrawingFile)
         _OpenedOnce = True
         AllObjectsFound = New List(Of DrawingObject)
         ObjectsHidden = New List(Of DrawingObject)
 
-        If c.DrawingObjects IsNot Nothing Then
-            For Each o As DrawingObject In c.DrawingObjects
+        If source.DrawingObjects IsNot Nothing Then
+            For Each o As DrawingObject In source.DrawingObjects
                 AllObjectsFound.Add(o)
             Next
-            For Each xo As DrawingObject In c.HiddenDrawingObjects
+            For Each xo As DrawingObject In source.HiddenDrawingObjects
                 AllObjectsFound.Add(xo)
             Next
         End If
 
         UpdateFoundObjects()
 
-        _ErrorMessage = c.ErrorMessage
+        _ErrorMessage = source.ErrorMessage
     End Sub
 
     Private Sub SortLayouts()
