@@ -140,16 +140,16 @@ Public Class Commons
     End Function
     <LispFunction("l+GetAssociatedSheetSetPath")>
     Public Shared Function lispGetAssSheetSetPath(ByVal args As ResultBuffer) As TypedValue
-        Dim dwgpath As String = Nothing
+        Dim newpath As String = Nothing
         Try
-            ' A missing first argument throws, and the error is swallowed. dwgpath then stays
+            ' A missing first argument throws, and the error is swallowed. newpath then stays
             ' Nothing and is passed on as setnewpath. The path is always looked up in the active
             ' document, not in a file.
-            dwgpath = args.AsArray()(0).Value.ToString
+            newpath = args.AsArray()(0).Value.ToString
         Catch ex As System.Exception
 
         End Try
-        Dim sheetsetpath = GetAssociatedSheetSetPath(Application.DocumentManager.MdiActiveDocument.Database, dwgpath)
+        Dim sheetsetpath = GetAssociatedSheetSetPath(Application.DocumentManager.MdiActiveDocument.Database, newpath)
         If sheetsetpath Is Nothing Then Return New TypedValue(LispDataType.Nil)
         Return New TypedValue(LispDataType.Text, sheetsetpath)
     End Function
